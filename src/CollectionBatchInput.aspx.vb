@@ -95,7 +95,7 @@ Public Class CollectionBatchInputHandler
         Dim ddJSONRet As Object
         Dim LoginID As Integer = GetCurrentLoginID()
         If LoginID <= 0 Then
-            SendJSON(ResultCodes.NotLoggedIn, "Not logged in")
+            SendJSON(ResultCodes.NoAccess_NoLogin, "Not logged in")
             Exit Sub
         End If
         FieldName = context.Request("FN")

@@ -299,5 +299,5 @@ Partial Public Class CollectionEntry
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents Inviteframe As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents Inviteframe As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 End Class

@@ -9,6 +9,8 @@ Module modJSON
         Success = -1
         NoAccess = 1
         NoAccess_NoLogin = 2
+        InvalidInput = 3
+        Failed = 4
         Custom = 10000
     End Enum
 
@@ -27,7 +29,7 @@ Module modJSON
     ''' With ClearContentAndEnd, anything already buffered is dropped and Response.End stops the
     ''' request after the write, so code after the call does not run.
     ''' </summary>
-    Sub SendJSON(RetVal As ResultCodes, RetMsg As String, RetData As String, Optional ClearContentAndEnd As Boolean = False, Optional LogJSONErr As Boolean = True)
+    Sub SendJSON(RetVal As ResultCodes, RetMsg As String, Optional RetData As String = "", Optional ClearContentAndEnd As Boolean = False, Optional LogJSONErr As Boolean = True)
         If ClearContentAndEnd Then HttpContext.Current.Response.ClearContent()
 
         Dim strJSON As String = GetJSONStr(RetVal, RetMsg, RetData)

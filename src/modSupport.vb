@@ -1,7 +1,7 @@
 Imports System.Web
 
 Module modSupport
-    Friend DTFI As Globalization.DateTimeFormatInfo = GetDTFI()
+    Friend DTFI As System.Globalization.DateTimeFormatInfo = GetDTFI()
     Friend DateFormat As String = "d MMM yyyy"
     Dim DebugLevel As Integer = 0
     Friend TriDes As New cTripleDES("CHANGE_ME_KEY_1", "CHANGE_ME_IV_1")
@@ -62,8 +62,8 @@ ErrHandler:
         ModuleLog("modSupport.GetRoleData() Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False)
         GoTo ExitProc
     End Function
-    Friend Function GetDTFI() As Globalization.DateTimeFormatInfo
-        Dim tmpDTFI As New Globalization.DateTimeFormatInfo
+    Friend Function GetDTFI() As System.Globalization.DateTimeFormatInfo
+        Dim tmpDTFI As New System.Globalization.DateTimeFormatInfo
         tmpDTFI.DateSeparator = " "
         tmpDTFI.ShortDatePattern = "d MMM yyyy"
         Return tmpDTFI
