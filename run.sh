@@ -14,7 +14,7 @@ export MONO_IOMAP=all DOTNET_CLI_HOME=$DATA DOTNET_NOLOGO=1 DOTNET_CLI_TELEMETRY
 
 stop() {
   [ -f "$DATA/nginx.pid" ] && kill "$(cat "$DATA/nginx.pid")" 2>/dev/null || true
-  pkill -f "fastcgi-mono-server4.exe /applications=/:$ROOT/src" 2>/dev/null || true
+  pkill -f "socket=tcp:127.0.0.1:$FCGIPORT" 2>/dev/null || true
   runuser -u postgres -- "$PG/pg_ctl" -D "$DATA/pg" -m fast stop >/dev/null 2>&1 || true
 }
 
