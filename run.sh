@@ -6,7 +6,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 ROOT=$PWD
-DATA=${PNC_DATA:-/var/tmp/pledgeandcollection}   # database, logs and host files, outside the tree
+DATA=/var/tmp/pledgeandcollection   # database, logs (web.config LogPath) and host files, outside the tree
 PG=/usr/lib/postgresql/15/bin
 PGPORT=5433          # as in src/web.config
 FCGIPORT=9009
