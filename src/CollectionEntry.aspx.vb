@@ -68,6 +68,7 @@ Public Class CollectionEntry
     ''' </summary>
     Private Sub LoadData(Optional PledgeID As String = Nothing, Optional RoleID As Integer = Nothing, Optional Fund As String = Nothing)
         lblDetails.Text = ""
+        ViewState("PledgeID") = Nothing
         Dim RoleIDPerson As Integer = 0
         Dim strHeadcount As String = ""
         Dim sqlStrpled, sqlStrpeople As String
