@@ -78,7 +78,7 @@ Public Class CollectionPersonal
                 dgPledge.EditItemIndex = 0
             End If
 
-        Else
+        ElseIf ViewState("Tbl") IsNot Nothing Then
             dgPledge.EditItemIndex = -1
         End If
 
