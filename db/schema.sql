@@ -78,9 +78,9 @@ CREATE FUNCTION dbo.tfMain_GenNumberList(pFrom int, pTo int) RETURNS TABLE (Num 
   'SELECT generate_series(pFrom, pTo)';
 
 -- Stores one cell of a batch input row of the login, after checking it.
-CREATE FUNCTION dbo.spPNC_UpdateCollInput(pRowID int, pFieldName text, pValue anyelement, pLoginID int,
+CREATE FUNCTION dbo.spPNC_UpdateCollInput(pRowID int, pFieldName text, v text, pLoginID int,
     OUT Success boolean, OUT RefreshRowID int, OUT ReturnMsg text) LANGUAGE plpgsql AS $$
-DECLARE v text := pValue::text; f text := lower(pFieldName);
+DECLARE f text := lower(pFieldName);
 BEGIN
   Success := false; RefreshRowID := pRowID; ReturnMsg := '';
   IF NOT EXISTS (SELECT 1 FROM tblPNCCollectionBatchInput WHERE RowID = pRowID AND InputByLoginID = pLoginID) THEN
@@ -104,6 +104,11 @@ BEGIN
   END;
   Success := true;
 END $$;
+
+-- The same for a number, which the caller passes unquoted.
+CREATE FUNCTION dbo.spPNC_UpdateCollInput(pRowID int, pFieldName text, v numeric, pLoginID int,
+    OUT Success boolean, OUT RefreshRowID int, OUT ReturnMsg text) LANGUAGE sql AS
+  'SELECT * FROM dbo.spPNC_UpdateCollInput(pRowID, pFieldName, v::text, pLoginID)';
 
 -- Turns every complete row of the login (known pledge, collection date, amount) into a collection.
 CREATE FUNCTION dbo.spPNC_ProcessCollInput(pLoginID int, OUT RowsProcessed int, OUT ReturnMsg text) LANGUAGE plpgsql AS $$

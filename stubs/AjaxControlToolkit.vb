@@ -1,7 +1,6 @@
-' Stand-in for AjaxControlToolkit (not served): the page's script manager, rendering nothing. Startup
-' scripts registered through ScriptManager fall back to the page's own ClientScript.
+' Stand-in for AjaxControlToolkit (not served): its script manager is the framework's ScriptManager.
 Namespace AjaxControlToolkit
     Public Class ToolkitScriptManager
-        Inherits Control
+        Inherits ScriptManager
     End Class
 End Namespace
