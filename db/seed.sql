@@ -4,7 +4,7 @@ INSERT INTO tblCtcLookup (LookupCat, LookupKey, Description, DispOrder) VALUES
   ('pledgeFund', 'Building Fund', 'Building Fund', 1), ('pledgeFund', 'Mission Fund', 'Mission Fund', 2),
   ('collectionFund', 'Building Fund', 'Building Fund', 1), ('collectionFund', 'Mission Fund', 'Mission Fund', 2),
   ('collectionFund', 'General Fund', 'General Fund', 3),
-  ('pledgeStatus', '', '(Any)', 0), ('pledgeStatus', 'Active', 'Active', 1), ('pledgeStatus', 'Completed', 'Completed', 2),
+  ('pledgeStatus', 'Active', 'Active', 1), ('pledgeStatus', 'Completed', 'Completed', 2),
   ('pledgeStatus', 'Cancelled', 'Cancelled', 3),
   ('collectionStatus', 'Received', 'Received', 1), ('collectionStatus', 'Returned', 'Returned', 2),
   ('AppSettings', 'SignupURL', 'https://www.example.org/Signup.aspx', 0);

@@ -14,6 +14,8 @@ Partial Public Class WebForm1
         UpdateUI()
         If Len(hRefresh.Value) > 0 Or Not IsPostBack Then
             LoadData()
+        Else
+            LoadData(ViewState("Filter"), DGPaging2.Paging.RegenGridOnly)
         End If
     End Sub
 
@@ -31,6 +33,7 @@ Partial Public Class WebForm1
         StrSQL1 = "SELECT * FROM vwCtcPledges "
 
         strFilter = strFilter & FilterSQL & strOptSelects
+        ViewState("Filter") = FilterSQL
 
         'Replace the first Satisfied Condition
         SearchString = IIf(InStr(strFilter, "AND") <> 0, "AND", "OR")
@@ -43,7 +46,6 @@ Partial Public Class WebForm1
         Dim dt As New DataTable
         Dim Rowcount As Integer
         Dim strFrom As String = ""
-        Dim DGP As DGPaging2
 
         If ExecSQLDR(StrSQL1, dt, 240, False, "") > 0 Then
             Rowcount = NZStr(dt.Rows.Count, "")

@@ -46,7 +46,8 @@ Friend Class PageClient
         For i = 0 To Changes.Length - 1 Step 2
             If Changes(i + 1) Is Nothing Then Fields.Remove(Changes(i)) Else Fields(Changes(i)) = Changes(i + 1)
         Next
-        Read(Http.PostAsync(Url, New FormUrlEncodedContent(Fields)).Result)
+        Dim Body = String.Join("&", Fields.Select(Function(f) WebUtility.UrlEncode(f.Key) & "=" & WebUtility.UrlEncode(f.Value)))
+        Read(Http.PostAsync(Url, New StringContent(Body, Text.Encoding.UTF8, "application/x-www-form-urlencoded")).Result)
         Return Html
     End Function
 
