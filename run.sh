@@ -26,9 +26,11 @@ start() {
   fi
   runuser -u postgres -- "$PG/pg_ctl" -D "$DATA/pg" -w -l "$DATA/pg/postgres.log" \
     -o "-p $PGPORT -k /tmp -c listen_addresses=127.0.0.1 -c datestyle=iso,mdy" start >/dev/null
-  if [ -z "$(psql -h 127.0.0.1 -p $PGPORT -U postgres -tAc "SELECT 1 FROM pg_database WHERE datname='pledgeandcollection'")" ]; then
-    psql -q -h 127.0.0.1 -p $PGPORT -U postgres -c "CREATE DATABASE pledgeandcollection"
+  SUM=$(cat db/schema.sql db/seed.sql | md5sum)   # a changed schema or seed makes the database anew
+  if [ "$(cat "$DATA/db.sum" 2>/dev/null)" != "$SUM" ]; then
+    psql -q -h 127.0.0.1 -p $PGPORT -U postgres -c "DROP DATABASE IF EXISTS pledgeandcollection WITH (FORCE)" -c "CREATE DATABASE pledgeandcollection"
     psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -p $PGPORT -U postgres -d pledgeandcollection -f db/schema.sql -f db/seed.sql
+    echo "$SUM" >"$DATA/db.sum"
   fi
   PATH="$ROOT/stubs:$PATH" nohup fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGIPORT \
     >"$DATA/fastcgi.log" 2>&1 &
