@@ -82,7 +82,7 @@ CREATE FUNCTION dbo.spPNC_UpdateCollInput(pRowID int, pFieldName text, v text, p
     OUT Success boolean, OUT RefreshRowID int, OUT ReturnMsg text) LANGUAGE plpgsql AS $$
 DECLARE f text := lower(pFieldName);
 BEGIN
-  Success := false; RefreshRowID := pRowID; ReturnMsg := '';
+  Success := false; RefreshRowID := pRowID; ReturnMsg := ''; v := NULLIF(v, '');
   IF NOT EXISTS (SELECT 1 FROM tblPNCCollectionBatchInput WHERE RowID = pRowID AND InputByLoginID = pLoginID) THEN
     ReturnMsg := 'Row ' || pRowID || ' is not an input row of this login'; RETURN;
   END IF;

@@ -61,5 +61,7 @@ Public Class CollectionBatchInputTests
         Assert.Contains("value=""refreshed""", P.Html)
         Cell("Remarks", "", Row, Body)
         Cell("CollectionDate", "", Row, Body)
+        Assert.Equal(200, Cell("PledgeID", "", Row, Body))
+        Assert.Equal("", NZStr(ExecSQLScalar("SELECT coalesce(PledgeID, Remarks, CollectionDate::text, '') FROM tblPNCCollectionBatchInput WHERE RowID=" & Row)))
     End Sub
 End Class
