@@ -15,7 +15,7 @@ Partial Public Class WebForm1
         If Len(hRefresh.Value) > 0 Or Not IsPostBack Then
             LoadData()
         Else
-            LoadData(ViewState("Filter"), DGPaging2.Paging.RegenGridOnly)
+            DGP = New DGPaging2(dgPledges, pnlPaging, lblNoRecords) With {.strFields = "*", .strFrom = " vwCtcPledges ", .strWhere = ViewState("Where"), .strKeyField = " PHID", .strOrderBy = "PHID DESC"}
         End If
     End Sub
 
@@ -33,7 +33,6 @@ Partial Public Class WebForm1
         StrSQL1 = "SELECT * FROM vwCtcPledges "
 
         strFilter = strFilter & FilterSQL & strOptSelects
-        ViewState("Filter") = FilterSQL
 
         'Replace the first Satisfied Condition
         SearchString = IIf(InStr(strFilter, "AND") <> 0, "AND", "OR")
@@ -64,6 +63,7 @@ Partial Public Class WebForm1
         DGP.strFields = "*"
         DGP.strFrom = strFrom
         DGP.strWhere = strFilter
+        ViewState("Where") = strFilter
         DGP.strKeyField = " PHID"
         DGP.strOrderBy = "PHID DESC"
         DGP.GenGrid(PagingOpt, False, -1)

@@ -19,6 +19,12 @@ Public Class PledgeSearchTests
         Return String.Join(",", Found(P).OrderBy(Function(x) x))
     End Function
 
+    ''' <summary>Clicks the pledge ID link; the popup must hand that ID to its opener.</summary>
+    Private Shared Sub Choose(P As PageClient, ID As String)
+        P.PostBack(Regex.Match(P.Html, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)""[^>]*>" & ID & "<").Groups(1).Value, "")
+        Assert.Contains("opener.searchPledgeID('" & ID & "');self.close();", P.Html)
+    End Sub
+
     <Fact>
     Public Sub ListsEveryPledgeNewestFirstAndHandsTheChosenIDToTheOpener()
         Dim Newest = Pledge(PledgeRulesTests.NewPersonID(), "Building Fund", #1/1/2025#)
@@ -28,9 +34,7 @@ Public Class PledgeSearchTests
         Assert.InRange(n, Before, NZInt(ExecSQLScalar("SELECT COUNT(*) FROM vwCtcPledges")))
         Assert.Equal(n, Found(P).Length)
         Assert.Contains(Newest, Found(P))
-        Dim Link = Regex.Match(P.Html, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)""[^>]*>" & Newest & "<").Groups(1).Value
-        P.PostBack(Link, "")
-        Assert.Contains("opener.searchPledgeID('" & Newest & "');self.close();", P.Html)
+        Choose(P, Newest)
     End Sub
 
     <Fact>
@@ -67,6 +71,7 @@ Public Class PledgeSearchTests
         P.Click("btnSearch", "actbpPledgerName", Name)
         Assert.Contains("Search Result: 12 Record(s) Found", P.Html)
         Assert.Contains("of 2", P.Label("lblTotalPages"))
+        Choose(P, IDs(11))
         P.PostBack("NextPage", "")
         Assert.Equal(IDs.Skip(10), Found(P))
         P.PostBack("FirstPage", "")
