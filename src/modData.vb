@@ -40,14 +40,13 @@ Public Module modData
         If RaiseErr Then Throw ex
     End Sub
 
-    ''' <summary>Fills DT with the first result set; returns its row count.</summary>
-    Friend Function ExecSQLDR(SQL As String, ByRef DT As DataTable, Optional TimeOut As Integer = 240, Optional RaiseErr As Boolean = False, Optional ByRef ErrDetails As String = "") As Integer
-        DT = New DataTable
+    ''' <summary>Fills Target (a DataTable or a DataSet) through the provider's data adapter; returns the rows added, -1 on error.</summary>
+    Private Function Fill(SQL As String, Target As Object, TimeOut As Integer, RaiseErr As Boolean, ByRef ErrDetails As String) As Integer
         Using Cmd As DbCommand = NewCommand(SQL, TimeOut), Cnn As DbConnection = Cmd.Connection
             Try
                 Dim DA As DbDataAdapter = Factory().CreateDataAdapter()
                 DA.SelectCommand = Cmd
-                Return DA.Fill(DT)
+                Return DA.Fill(Target)
             Catch ex As Exception
                 LogSQLErr(ex, SQL, RaiseErr, ErrDetails)
                 Return -1
@@ -55,20 +54,16 @@ Public Module modData
         End Using
     End Function
 
+    ''' <summary>Fills DT with the first result set; returns its row count.</summary>
+    Friend Function ExecSQLDR(SQL As String, ByRef DT As DataTable, Optional TimeOut As Integer = 240, Optional RaiseErr As Boolean = False, Optional ByRef ErrDetails As String = "") As Integer
+        DT = New DataTable
+        Return Fill(SQL, DT, TimeOut, RaiseErr, ErrDetails)
+    End Function
+
     ''' <summary>Fills DS with one table per result set; returns the number of tables.</summary>
     Friend Function ExecSQLDR(SQL As String, ByRef DS As DataSet, Optional TimeOut As Integer = 240, Optional RaiseErr As Boolean = False, Optional ByRef ErrDetails As String = "") As Integer
         DS = New DataSet
-        Using Cmd As DbCommand = NewCommand(SQL, TimeOut), Cnn As DbConnection = Cmd.Connection
-            Try
-                Dim DA As DbDataAdapter = Factory().CreateDataAdapter()
-                DA.SelectCommand = Cmd
-                DA.Fill(DS)
-                Return DS.Tables.Count
-            Catch ex As Exception
-                LogSQLErr(ex, SQL, RaiseErr, ErrDetails)
-                Return -1
-            End Try
-        End Using
+        Return If(Fill(SQL, DS, TimeOut, RaiseErr, ErrDetails) < 0, -1, DS.Tables.Count)
     End Function
 
     Friend Function ExecSQLScalar(SQL As String, Optional TimeOut As Integer = 240, Optional RaiseErr As Boolean = False, Optional ByRef ErrDetails As String = "") As Object
