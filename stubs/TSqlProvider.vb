@@ -142,10 +142,7 @@ Namespace TSqlOnNpgsql
                     Dim t As NpgsqlDbType = NpgsqlDbType.Text
                     Select Case LCase(dm.Groups(2).Value)
                         Case "bit" : t = NpgsqlDbType.Boolean
-                        Case "int", "smallint", "tinyint" : t = NpgsqlDbType.Integer
-                        Case "bigint" : t = NpgsqlDbType.Bigint
-                        Case "datetime", "date", "smalldatetime" : t = NpgsqlDbType.Timestamp
-                        Case "decimal", "numeric", "money", "float" : t = NpgsqlDbType.Numeric
+                        Case "int" : t = NpgsqlDbType.Integer
                     End Select
                     Vars(dm.Groups(1).Value) = New NpgsqlParameter(dm.Groups(1).Value.Substring(1), t) With {.Value = DBNull.Value}
                 Next
