@@ -82,10 +82,11 @@ CREATE FUNCTION dbo.spPNC_UpdateCollInput(pRowID int, pFieldName text, v text, p
     OUT Success boolean, OUT RefreshRowID int, OUT ReturnMsg text) LANGUAGE plpgsql AS $$
 DECLARE f text := lower(pFieldName);
 BEGIN
-  Success := false; RefreshRowID := pRowID; ReturnMsg := ''; v := NULLIF(v, '');
+  Success := false; ReturnMsg := ''; v := NULLIF(v, '');
   IF NOT EXISTS (SELECT 1 FROM tblPNCCollectionBatchInput WHERE RowID = pRowID AND InputByLoginID = pLoginID) THEN
     ReturnMsg := 'Row ' || pRowID || ' is not an input row of this login'; RETURN;
   END IF;
+  RefreshRowID := pRowID;
   BEGIN
     IF f = 'pledgeid' THEN
       IF v IS NOT NULL AND NOT EXISTS (SELECT 1 FROM tblCtcPledges WHERE Type = 'Pledge' AND PledgeID = v) THEN

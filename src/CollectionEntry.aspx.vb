@@ -36,7 +36,7 @@ Public Class CollectionEntry
                 ' non-positive value loads nothing.
                 actbpName.RoleID = NZInt(txtRoleID.Value, 0)
                 If NZInt(actbpName.RoleID, 0) > 0 Then
-                    LoadData(actbpName.RoleID, Nothing, Nothing)
+                    LoadData(Nothing, actbpName.RoleID, ddlFund.SelectedValue)
                     ' Hides the invite panel whenever a new person is loaded.
                     LoadMoko()
                 End If

@@ -130,7 +130,8 @@ Public Module modData
             Case DBType.DBFunction
                 Return s
             Case DBType.DBNumeric
-                Return If(IsNumeric(Value), CDbl(Value).ToString(CultureInfo.InvariantCulture), "NULL")
+                If Trim(s) = "" Then Return "NULL"
+                If IsNumeric(Value) Then Return CDbl(Value).ToString(CultureInfo.InvariantCulture)
             Case DBType.DBDate, DBType.DBDateTime, DBType.DBShortDateTime
                 If Trim(s) = "" Then Return "NULL"
                 If IsDate(Value) Then

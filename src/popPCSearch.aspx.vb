@@ -10,7 +10,7 @@ Partial Public Class WebForm1
         InitializeComponent()
     End Sub
 
-    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.Load
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         UpdateUI()
         If Len(hRefresh.Value) > 0 Or Not IsPostBack Then
             LoadData()

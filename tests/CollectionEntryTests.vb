@@ -87,13 +87,17 @@ Public Class CollectionEntryTests
     End Sub
 
     <Fact>
-    Public Sub InviteLinkOpensThePanelAndClearEmptiesTheForm()
+    Public Sub InvitePanelOpensClosesAndHandsBackItsPersonAndClearEmptiesTheForm()
         Dim P As New PageClient("CollectionEntry.aspx")
         P.PostBack("lnkbtnRP", "", "actbpName", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: block", P.Html)
         Assert.Contains("src=""InviteFriend.aspx?Name=&amp;Type=gpc""", P.Html)
         P.PostBack("lnlbtnClose", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: none", P.Html)
+        Dim PersonID As Integer, RoleID = NewDonor(UniqueName("Invited"), PersonID, "G2222222K")
+        P.PostBack("actbpName", "RoleIDCustomArgument", "txtRoleID", CStr(RoleID))
+        Assert.Contains("NRIC:&nbsp;</span>G2222222K", P.Html)
+        Assert.DoesNotContain("No Pledge ID Found", P.Html)
         P.Click("btnClear", "txtAmount", "9", "dteCollection", "1 Mar 2025")
         Assert.Equal("", P.Fields("txtAmount") & P.Fields("dteCollection") & P.Fields("dteKeyedIn"))
     End Sub

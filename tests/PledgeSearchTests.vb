@@ -33,6 +33,7 @@ Public Class PledgeSearchTests
         Dim n = CInt(Regex.Match(P.Html, "Search Result: (\d+) Record\(s\) Found").Groups(1).Value)
         Assert.InRange(n, Before, NZInt(ExecSQLScalar("SELECT COUNT(*) FROM vwCtcPledges")))
         Assert.Equal(n, Found(P).Length)
+        Assert.Equal(1, Regex.Matches(P.Html, ">Mission Fund</option>").Count)
         Assert.Contains(Newest, Found(P))
         Choose(P, Newest)
     End Sub
