@@ -174,7 +174,7 @@ Public Class CollectionPersonal
         End With
 
         btnNew.Enabled = True
-        Resume Next
+        Exit Sub
 
 L0:
         modSupport.ModuleLog("Error PledgePersonal_dgPledge_ItemDataBound :" & Err.Number & " " & Err.Description, modLogging.SeverityLvl.ErrorNotify, False)

@@ -141,7 +141,7 @@ Public Class InviteFriend
         _strSQL = "SELECT Email1, Email2 FROM vwCtcPRoles WHERE LoginID = " & Main.GetCurrentLoginID()
         Dim dt2 As New DataTable
         ExecSQLDR(_strSQL, dt2)
-        EMail1 = IIf(Len(NZStr(dt2.Rows(0)("Email1"), "")) <= 0, NZStr(dt2.Rows(0)("Email2"), ""), NZStr(dt2.Rows(0)("Email1"), ""))
+        If dt2.Rows.Count > 0 Then EMail1 = IIf(Len(NZStr(dt2.Rows(0)("Email1"), "")) <= 0, NZStr(dt2.Rows(0)("Email2"), ""), NZStr(dt2.Rows(0)("Email1"), ""))
         If dt.Rows.Count > 0 Then
             personEmail = IIf(Len(NZStr(dt.Rows(0)("Email1"), "")) <= 0, NZStr(dt.Rows(0)("Email2"), ""), NZStr(dt.Rows(0)("Email1"), ""))
             adminPersonID = dt.Rows(0)("PersonID")
@@ -181,7 +181,7 @@ Public Class InviteFriend
         _strSQL = "SELECT Email1, Email2 FROM vwCtcPRoles WHERE LoginID = " & Main.GetCurrentLoginID()
         Dim dt2 As New DataTable
         ExecSQLDR(_strSQL, dt2)
-        EMail1 = IIf(Len(NZStr(dt2.Rows(0)("Email1"), "")) <= 0, NZStr(dt2.Rows(0)("Email2"), ""), NZStr(dt2.Rows(0)("Email1"), ""))
+        If dt2.Rows.Count > 0 Then EMail1 = IIf(Len(NZStr(dt2.Rows(0)("Email1"), "")) <= 0, NZStr(dt2.Rows(0)("Email2"), ""), NZStr(dt2.Rows(0)("Email1"), ""))
         If dt.Rows.Count > 0 Then
             personEmail = IIf(Len(NZStr(dt.Rows(0)("Email1"), "")) <= 0, NZStr(dt.Rows(0)("Email2"), ""), NZStr(dt.Rows(0)("Email1"), ""))
             adminPersonID = dt.Rows(0)("PersonID")

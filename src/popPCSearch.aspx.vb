@@ -167,13 +167,13 @@ Partial Public Class WebForm1
                 lbtnPledgeID = e.Item.FindControl("lnkPledgeID")
 
                 With lblDetails
-                    .Text = .Text & IIf(Len(NZStr(e.Item.DataItem("Tel1"), "")) > 0, "<strong>Tel1:</strong> " & NZStr(e.Item.DataItem("Tel1"), "") & "<BR>", "")
-                    .Text = .Text & IIf(Len(NZStr(e.Item.DataItem("Tel2"), "")) > 0, "<strong>Tel2:</strong> " & NZStr(e.Item.DataItem("Tel2"), "") & "<BR>", "")
-                    .Text = .Text & IIf(Len(NZStr(e.Item.DataItem("Mobile"), "")) > 0, "<strong>Mobile:</strong> " & NZStr(e.Item.DataItem("Mobile"), "") & "<BR>", "")
+                    .Text = .Text & IIf(Len(NZStr(e.Item.DataItem("Tel1"), "")) > 0, "<strong>Tel1:</strong> " & Server.HtmlEncode(NZStr(e.Item.DataItem("Tel1"), "")) & "<BR>", "")
+                    .Text = .Text & IIf(Len(NZStr(e.Item.DataItem("Tel2"), "")) > 0, "<strong>Tel2:</strong> " & Server.HtmlEncode(NZStr(e.Item.DataItem("Tel2"), "")) & "<BR>", "")
+                    .Text = .Text & IIf(Len(NZStr(e.Item.DataItem("Mobile"), "")) > 0, "<strong>Mobile:</strong> " & Server.HtmlEncode(NZStr(e.Item.DataItem("Mobile"), "")) & "<BR>", "")
                 End With
 
                 With lbtnPledgeID
-                    .Text = NZStr(e.Item.DataItem("PledgeID"), "")
+                    .Text = Server.HtmlEncode(NZStr(e.Item.DataItem("PledgeID"), ""))
                     .CommandArgument = NZStr(e.Item.DataItem("PledgeID"), "")
                 End With
 
@@ -184,7 +184,7 @@ Partial Public Class WebForm1
     Private Sub dgPledges_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgPledges.ItemCommand
         Select Case e.CommandName
             Case "getPledgeID"
-                ClientScript.RegisterClientScriptBlock(Me.GetType, "getMyPledge", "<script> alert('" & NZStr(e.CommandArgument, "") & "'); opener.searchPledgeID('" & NZStr(e.CommandArgument, "") & "');self.close();</script>")
+                ClientScript.RegisterClientScriptBlock(Me.GetType, "getMyPledge", "<script> alert('" & HttpUtility.JavaScriptStringEncode(NZStr(e.CommandArgument, "")) & "'); opener.searchPledgeID('" & HttpUtility.JavaScriptStringEncode(NZStr(e.CommandArgument, "")) & "');self.close();</script>")
         End Select
     End Sub
 End Class

@@ -22,8 +22,10 @@ Public Class CollectionPersonalTests
         Dim PersonID = PledgeRulesTests.NewPersonID(), Err As String = "", PledgeID As String = ""
         setPledge(Now, "Building Fund", #1/1/2025#, #12/31/2025#, PersonID, "", "Monthly", 2, 30, "", True, "Active", Err, PledgeID)
         Dim Older = Collect(PledgeID, PersonID, #1/5/2025#, 30)
+        Dim Logged = "SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE 'Error PledgePersonal_dgPledge_ItemDataBound%'", Before = NZInt(ExecSQLScalar(Logged))
         Dim P As New PageClient("CollectionPersonal.aspx?PID=" & PersonID)
         Assert.Contains(">" & Older & "<", P.Html)
+        Assert.Equal(Before, NZInt(ExecSQLScalar(Logged)))
         P.Click("btnNew")
         Assert.Contains(">New Collection<", P.Html)
         P.PostBack(LinkTarget(P, "Update"), "", Field(P, "txtFromDate"), "10 Feb 2025", Field(P, "ddlFund"), "Building Fund",

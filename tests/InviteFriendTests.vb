@@ -30,6 +30,17 @@ Public Class InviteFriendTests
         Assert.Contains("Dear Ms " & Last & ",", CStr(M.Rows(0)("Body")))
         Assert.Equal("You have been added to Choir& Band", M.Rows(1)("Subject"))
         Assert.Equal("Mr|", P.Fields("ddlTitle") & "|" & P.Fields("txtLName"))
+        ' The signed-in login has no role of its own: the invite still goes out.
+        Dim Staff = NZInt(ExecSQLScalar("SELECT RoleID FROM tblCtcRoles WHERE LoginID=1"))
+        ExecSQLNonQuery("UPDATE tblCtcRoles SET LoginID=NULL WHERE RoleID=" & Staff)
+        Try
+            Last &= "n"
+            P.Click("btnInvite", "txtLName", Last, "txtFName", "Ned", "txtEmail1", Last & "@mail.example")
+        Finally
+            ExecSQLNonQuery("UPDATE tblCtcRoles SET LoginID=1 WHERE RoleID=" & Staff)
+        End Try
+        Assert.Contains("parent.showhide('invite');", P.Html)
+        Assert.Equal(2, Mails(RoleOf(Last)).Rows.Count)
     End Sub
 
     <Fact>

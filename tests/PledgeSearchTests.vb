@@ -36,6 +36,14 @@ Public Class PledgeSearchTests
         Assert.Equal(1, Regex.Matches(P.Html, ">Mission Fund</option>").Count)
         Assert.Contains(Newest, Found(P))
         Choose(P, Newest)
+        Dim Name = UniqueName("Marked"), PersonID As Integer
+        NewDonor(Name, PersonID, Tel1:="<b>61</b>")
+        Dim ID = Pledge(PersonID, "Building Fund", #1/1/2025#)
+        ExecSQLNonQuery("UPDATE tblCtcPledges SET PledgeID='" & ID & "''<i>' WHERE PledgeID='" & ID & "'")
+        Search(P, "actbpPledgerName", Name)
+        Assert.Contains("<strong>Tel1:</strong> &lt;b&gt;61&lt;/b&gt;<BR>", P.Html)
+        P.PostBack(Regex.Match(P.Html, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)""[^>]*>" & ID & "&#39;&lt;i&gt;<").Groups(1).Value, "")
+        Assert.Contains("opener.searchPledgeID('" & ID & "\u0027\u003ci\u003e');self.close();", P.Html)
     End Sub
 
     <Fact>
