@@ -105,11 +105,11 @@ Public Class CollectionEntry
         ' The role is mapped to its person and back to that person's role with no organisation, so
         ' the NRIC and contact lookups use the personal role.
         If RoleID > 0 Then
-            sqlStrpeople = "SELECT * FROM vwCtcPRoles WHERE Organisation IS NULL AND RoleID=" & RoleID
             RoleIDPerson = NZInt(iContact.iContact.GetPersonID(RoleID, lblError.Text), 0)
 
             sqlStrpled = "SELECT RoleID FROM vwCtcPRoles WHERE Organisation IS NULL AND PersonID=" & RoleIDPerson
             RoleID = NZInt(ExecSQLScalar(sqlStrpled, 240, False, ""), 0)
+            sqlStrpeople = "SELECT * FROM vwCtcPRoles WHERE Organisation IS NULL AND RoleID=" & RoleID
             Dim strNRIC As String
             Dim dt As New DataTable
             Dim sqlStr As String = "SELECT FieldData FROM tblCtcRoleData WHERE FieldName='NRIC' AND RoleID=" & RoleID
@@ -196,8 +196,8 @@ Public Class CollectionEntry
         Dim ErrMsg As String = ""
         ' A blank head count is saved as 0. ErrMsg comes back holding the value shown below as the
         ' collection ID.
-        setCollection(ViewState("PledgeID"), dteKeyedIn.xDate, ddlFund.SelectedValue, dteCollection.xDate, personID, NZInt(txtHeadCount.Text, 0), _
-          txtChequeNo.Text, txtAmount.Text, txtRemarks.Text, lblError.Text, ErrMsg, Nothing)
+        If Not setCollection(ViewState("PledgeID"), dteKeyedIn.xDate, ddlFund.SelectedValue, dteCollection.xDate, personID, NZInt(txtHeadCount.Text, 0), _
+          txtChequeNo.Text, txtAmount.Text, txtRemarks.Text, lblError.Text, ErrMsg, Nothing) Then Exit Sub
         lblError.Text = "Collection ID:&nbsp;<strong>" & ErrMsg & "</strong> Successfully Saved"
         lblError.ForeColor = System.Drawing.ColorTranslator.FromHtml("blue")
         ' Resetting the picker to -1 makes the next save fail validation until a name is picked
@@ -231,6 +231,7 @@ Public Class CollectionEntry
         txtAmount.Text = ""
         txtRemarks.Text = ""
         ddlPaymentMode.SelectedIndex = 1
+        txtChequeNo.Enabled = True
         lblError.Text = ""
         lblDetails.Text = ""
     End Sub
@@ -255,7 +256,7 @@ Public Class CollectionEntry
             invite.Attributes("style") = "DISPLAY: none; MARGIN: 0px auto; POSITION: absolute; TOP: 130px; BACKGROUND-COLOR: #ffffff;"
         Else
             invite.Attributes("style") = "DISPLAY: block; MARGIN: 0px auto; POSITION: absolute; TOP: 145px; LEFT: 49px; BACKGROUND-COLOR: #ffffff;"
-            Inviteframe.Attributes("src") = "InviteFriend.aspx?Name=" & actbpName.Text & "&Type=gpc"
+            Inviteframe.Attributes("src") = "InviteFriend.aspx?Name=" & Server.UrlEncode(actbpName.Text) & "&Type=gpc"
         End If
     End Sub
 

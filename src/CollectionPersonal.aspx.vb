@@ -54,6 +54,7 @@ Public Class CollectionPersonal
             If modData.ExecSQLDR(strSQL, dtbl, 240, False, "") > 0 Then
                 ViewState("Tbl") = dtbl
             Else
+                ViewState("Tbl") = Nothing
                 dtbl.Rows.InsertAt(dtbl.NewRow(), 0)
                 dgPledge.EditItemIndex = 0
             End If
@@ -131,7 +132,7 @@ Public Class CollectionPersonal
 
                 Case ListItemType.AlternatingItem, ListItemType.Item
                     Dim lblAnnualStatement As Label = .FindControl("lblAnnualStatement")
-                    lblAnnualStatement.Text = IIf(.DataItem("anStatement") = True, "Yes", "No")
+                    lblAnnualStatement.Text = IIf(NZBool(.DataItem("anStatement"), False), "Yes", "No")
                     Dim lblCollectionID As Label = .FindControl("lblCollectionID")
                     Dim Edit As Button = .FindControl("Edit")
                     If modData.NZStr(.DataItem("CollectionID"), "") = "" Then

@@ -57,7 +57,7 @@ Public Class InviteFriend
             lblErrorMsg.Text &= "*Please provide at least 1 contact detail"
         Else
             If Not CheckDuplicates(txtTel1.Text, txtMobile.Text, txtEmail1.Text) Then
-                SaveData(txtLName.Text, txtFName.Text, txtEmail1.Text, txtMName.Text, ddlTitle.SelectedItem.Text, txtTel1.Text, txtMobile.Text, lblErrorMsg.Text)
+                If Not SaveData(txtLName.Text, txtFName.Text, txtEmail1.Text, txtMName.Text, ddlTitle.SelectedItem.Text, txtTel1.Text, txtMobile.Text, lblErrorMsg.Text) Then Exit Sub
                 RoleID = Me.ViewState("RoleID")
                 If inviteType = "gpc" Then
                     ClientScript.RegisterClientScriptBlock(Me.GetType(), "transferRoleID", "<SCRIPT>parent.showhide('" & RoleID & "');self.close();</SCRIPT>")
@@ -72,7 +72,7 @@ Public Class InviteFriend
     End Sub
 
     Private Function SaveData(ByVal LastName As String, ByVal FirstName As String, ByVal Email As String, Optional ByVal MiddleName As String = Nothing, Optional ByVal Title As String = Nothing,
-                        Optional ByVal Telephone As String = Nothing, Optional ByVal Mobile As String = Nothing, Optional ByVal msgError As String = Nothing) As Boolean
+                        Optional ByVal Telephone As String = Nothing, Optional ByVal Mobile As String = Nothing, Optional ByRef msgError As String = Nothing) As Boolean
         'Save Data
         Dim PersonID As Integer = iContact.iContact.CreatePersonRoleContact2(Title, FirstName, MiddleName, LastName, , LastName & " " & FirstName, , , , , , , "Default", , , , , , Telephone, , , Mobile, Email, , , , , msgError)
         Dim ret As Integer
@@ -344,7 +344,7 @@ Public Class InviteFriend
     Private Sub lnkbtnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkbtnSave.Click
         Dim RoleID As Integer
 
-        SaveData(txtLName.Text, txtFName.Text, txtEmail1.Text, txtMName.Text, ddlTitle.SelectedItem.Text, txtTel1.Text, txtMobile.Text, lblErrorMsg.Text)
+        If Not SaveData(txtLName.Text, txtFName.Text, txtEmail1.Text, txtMName.Text, ddlTitle.SelectedItem.Text, txtTel1.Text, txtMobile.Text, lblErrorMsg.Text) Then Exit Sub
         RoleID = Me.ViewState("RoleID")
         If inviteType = "gpc" Then
             Response.Write("<SCRIPT>parent.showhide('" & RoleID & "');</SCRIPT>")
@@ -354,7 +354,7 @@ Public Class InviteFriend
 
     End Sub
 
-    Friend Sub SaveDataDup(ByVal RoleID As Integer, ByVal Groups As String, ByVal DisplayName As String, ByVal errMsg As String)
+    Friend Sub SaveDataDup(ByVal RoleID As Integer, ByVal Groups As String, ByVal DisplayName As String, ByRef errMsg As String)
         'Save Data
         Dim ret As Integer
 
@@ -363,7 +363,7 @@ Public Class InviteFriend
             ret = iContact.iContact.AddRoleTags(NZInt(RoleID), Groups, errMsg)
             If ret > 0 Then
                 If sendEmail2(RoleID, errMsg) Then
-                    lblErrorMsg.Text &= DisplayName & " has been successfully added, an email has been sent to notify this person. " & "&nbsp;"
+                    errMsg &= DisplayName & " has been successfully added, an email has been sent to notify this person. " & "&nbsp;"
                 End If
                 LoadDup()
                 Response.Write("<SCRIPT>parent.showhide('invite');</SCRIPT>")

@@ -95,11 +95,11 @@ ErrHandler:
         ' FromDate='x', ToDate='y'" becomes "FromDate='x', ToDate='y'". The length test always
         ' passes here because FromDate is always added.
         If Len(valuesString) > 2 Then
-            ' The WHERE has no Type filter, so collection rows that setCollection stored with the
-            ' same PledgeID are updated too.
+            ' Type='Pledge' keeps the collection rows that setCollection stored with the same
+            ' PledgeID out of the update.
             Dim qryStr As String = "UPDATE tblCtcPledges SET " & Mid(valuesString, 3) & _
                                                            ", ModifiedBy = " & GetCurrentLoginID() & _
-                                                           ", ModifiedDate = GETDATE() WHERE PledgeID=" & _
+                                                           ", ModifiedDate = GETDATE() WHERE Type='Pledge' AND PledgeID=" & _
                                                             SQLQuotes(Trim(PledgeID), DBType.DBStringN)
             ' If the update reports failure, control reaches Exit Function and returns False with
             ' ErrorMessage left as passed in.
@@ -185,7 +185,8 @@ ErrHandler:
             CollectionID = NZStr(ExecSQLScalar("SELECT CollectionID FROM tblCtcPledges WHERE ID=" & recId, 240, False, ""), "")
             Return True
         Else
-            Return True
+            ErrorMessage = "Error in Saving Collection"
+            Return False
         End If
     End Function
     Friend Function isPledgeIDExist(ByVal PledgeID As String) As Boolean

@@ -233,7 +233,7 @@ Public Class PledgeEntry
             invite.Attributes("style") = "DISPLAY: none; MARGIN: 0px auto; POSITION: absolute; TOP: 130px; BACKGROUND-COLOR: #ffffff;"
         Else
             invite.Attributes("style") = "DISPLAY: block; MARGIN: 0px auto; POSITION: absolute; TOP: 145px; LEFT: 49px; BACKGROUND-COLOR: #ffffff;"
-            Inviteframe.Attributes("src") = "InviteFriend.aspx?Name=" & actbpPledgerName.Text & "&Type=gpc"
+            Inviteframe.Attributes("src") = "InviteFriend.aspx?Name=" & Server.UrlEncode(actbpPledgerName.Text) & "&Type=gpc"
         End If
     End Sub
 

@@ -34,13 +34,13 @@ Module modJSON
 
         Dim strJSON As String = GetJSONStr(RetVal, RetMsg, RetData)
         ' Failure codes get status 403. TrySkipIisCustomErrors keeps IIS from replacing the JSON
-        ' body with its own error page. The request parameters are also written to the JSONError
-        ' request log.
+        ' body with its own error page. Unless LogJSONErr is False, the request parameters are also
+        ' written to the JSONError request log.
         If RetVal >= 0 Then ' ajax failure, not successful
             HttpContext.Current.Response.StatusCode = 403
             HttpContext.Current.Response.StatusDescription = RetVal & ":" & "JSON AJAX Error"
             HttpContext.Current.Response.TrySkipIisCustomErrors = True
-            LogRequestParamAllKeys("JSONError", strJSON)
+            If LogJSONErr Then LogRequestParamAllKeys("JSONError", strJSON)
         End If
         HttpContext.Current.Response.ContentType = "application/json"
         HttpContext.Current.Response.AppendHeader("charset", "UTF-8")
@@ -79,7 +79,7 @@ Module modJSON
             HttpContext.Current.Response.StatusDescription = RetVal & ":" & "JSON AJAX Error"
             HttpContext.Current.Response.TrySkipIisCustomErrors = True
             ' Unlike SendJSON, a not-logged-in reply is not written to the request log.
-            If RetVal <> ResultCodes.NoAccess_NoLogin Then LogRequestParamAllKeys("JSONError", strJSON)
+            If LogJSONErr And RetVal <> ResultCodes.NoAccess_NoLogin Then LogRequestParamAllKeys("JSONError", strJSON)
         End If
         HttpContext.Current.Response.ContentType = "application/json"
         HttpContext.Current.Response.AppendHeader("charset", "UTF-8")
@@ -293,7 +293,7 @@ L0:
 
         Dim strPost As String = System.Text.Encoding.UTF8.GetString(bytes)
 
-        Return HttpUtility.ParseQueryString(HttpUtility.UrlDecode(strPost))
+        Return HttpUtility.ParseQueryString(strPost)
 L0:
         Return New Specialized.NameValueCollection()
     End Function

@@ -96,7 +96,7 @@ ErrHandler:
             s = "if (window.opener && !window.opener.closed) {if (window.opener.document.getElementById('hRefresh') != null) {window.opener.document.getElementById('hRefresh').value='" & Replace(Replace(ParentSubmitData, "\", "\\"), "'", "\'") & "'; window.opener.document.forms[0].submit();}}"
         End If
         If Len(Message) > 0 Then s = IIf(Len(s) > 0, s & vbCrLf, "") & "alert('" & Replace(Replace(Message, "\", "\\"), "'", "\'") & "');"
-        s = IIf(Len(s) > 0, s & vbCrLf, "") & "document.location.href='" & URL & "';"
+        s = IIf(Len(s) > 0, s & vbCrLf, "") & "document.location.href='" & Replace(Replace(URL, "\", "\\"), "'", "\'") & "';"
         HttpContext.Current.Response.Write("<SCRIPT>" & s & "</SCRIPT>")
         HttpContext.Current.Response.End()
     End Sub

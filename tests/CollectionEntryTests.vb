@@ -81,6 +81,8 @@ Public Class CollectionEntryTests
         Assert.Contains("Head Count Invalid", P.Label("lblError"))
         P.Click("btnSave", "txtHeadCount", "", "txtAmount", "")
         Assert.Contains("Amount Required", P.Label("lblError"))
+        P.Click("btnSave", "txtAmount", "5", "txtRemarks", String.Concat(Enumerable.Repeat("Paid at the office. ", 60)))
+        Assert.Equal("Error in Saving Collection", P.Label("lblError"))
         Assert.Equal(0, NZInt(ExecSQLScalar("SELECT COUNT(*) FROM tblCtcPledges WHERE PersonID=" & PersonID)))
         P.PostBack("ddlPaymentMode", "", "ddlPaymentMode", "Cash")
         Assert.Contains("disabled", Regex.Match(P.Html, "<input[^>]*txtChequeNo[^>]*>").Value)

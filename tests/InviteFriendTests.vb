@@ -57,6 +57,10 @@ Public Class InviteFriendTests
         Dim M = Mails(RoleOf(Last))
         Assert.Equal("Thank you for your pledge", M.Rows(0)("Subject"))
         Assert.Equal(0, NZInt(ExecSQLScalar("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID=" & RoleOf(Last))))
+        ' The person cannot be stored (the telephone does not fit its column): the page stays open and says so.
+        P.Click("btnInvite", "txtLName", Last & "t", "txtFName", "Kim", "txtTel1", "6123 4567 (office), 6123 9999 (home, after 7 pm), 9876 5432")
+        Assert.DoesNotContain("parent.showhide(", P.Html)
+        Assert.Contains("too long", P.Label("lblErrorMsg"))
     End Sub
 
     <Fact>

@@ -72,7 +72,7 @@ Public Class PledgeEntryTests
         Dim P = Form(Name, PersonID)
         P.PostBack("lnkbtnRP", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: block", P.Html)
-        Assert.Contains("InviteFriend.aspx?Name=" & Name & "&amp;Type=gpc", P.Html)
+        Assert.Contains("InviteFriend.aspx?Name=" & Replace(Name, " ", "+") & "&amp;Type=gpc", P.Html)
         P.PostBack("lnlbtnClose", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: none", P.Html)
         P.Click("btnClear")

@@ -71,6 +71,17 @@ Public Class PledgeRulesTests
     End Sub
 
     <Fact>
+    Public Sub UpdatePledgeChangesThePledgeAndNotItsCollections()
+        Dim PersonID = NewPersonID()
+        Dim ID = Pledge(PersonID, "Building Fund", #1/1/2025#, #12/31/2025#)
+        Dim Err As String = "", CID As String = ""
+        setCollection(ID, Now, "Building Fund", #2/1/2025#, PersonID, 3, "", 40, "feb", Err, CID)
+        Assert.True(updatePledge(ID, "Mission Fund", #2/1/2025#, #6/30/2025#, PersonID, Nothing, 0, 300, Nothing, False, "Closed", Err))
+        Assert.Equal("Mission Fund|300.00|Closed", NZStr(ExecSQLScalar("SELECT Fund || '|' || Amount || '|' || Status FROM tblCtcPledges WHERE Type='Pledge' AND PledgeID='" & ID & "'")))
+        Assert.Equal("Building Fund|40.00|", NZStr(ExecSQLScalar("SELECT Fund || '|' || Amount || '|' || coalesce(Status, '') FROM tblCtcPledges WHERE CollectionID='" & CID & "'")))
+    End Sub
+
+    <Fact>
     Public Sub UpdateCollectionWritesNullForEmptyAndLeavesNothingAlone()
         Dim PersonID = NewPersonID()
         Dim Err As String = "", CID As String = ""
