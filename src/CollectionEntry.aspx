@@ -54,7 +54,7 @@
     <p><ic:SingleClickButton ID="btnSave" runat="server" Text="Save" />
        <asp:Button ID="btnClear" runat="server" Text="Clear" CausesValidation="false" /></p>
     <div id="invite" runat="server" style="DISPLAY: none">
-      <asp:LinkButton ID="lnlbtnClose" runat="server" CausesValidation="false" Text="Close" /><br />
+      <asp:LinkButton ID="lnkbtnClose" runat="server" CausesValidation="false" Text="Close" /><br />
       <iframe id="Inviteframe" runat="server" width="600" height="400"></iframe>
     </div>
   </form>

@@ -38,7 +38,7 @@ Public Class CollectionEntry
                 If NZInt(actbpName.RoleID, 0) > 0 Then
                     LoadData(Nothing, actbpName.RoleID, ddlFund.SelectedValue)
                     ' Hides the invite panel whenever a new person is loaded.
-                    LoadMoko()
+                    LoadInvite()
                 End If
             End If
         End If
@@ -251,7 +251,7 @@ Public Class CollectionEntry
     ''' With con False the invite panel is hidden. With True it is shown and its frame is pointed at
     ''' the invite page for the picked name.
     ''' </summary>
-    Friend Sub LoadMoko(Optional con As Boolean = False)
+    Friend Sub LoadInvite(Optional con As Boolean = False)
         If con = False Then
             invite.Attributes("style") = "DISPLAY: none; MARGIN: 0px auto; POSITION: absolute; TOP: 130px; BACKGROUND-COLOR: #ffffff;"
         Else
@@ -261,10 +261,10 @@ Public Class CollectionEntry
     End Sub
 
     Private Sub lnkbtnRP_Click(sender As Object, e As EventArgs) Handles lnkbtnRP.Click
-        LoadMoko(True)
+        LoadInvite(True)
     End Sub
 
-    Private Sub lnlbtnClose_Click(sender As Object, e As EventArgs) Handles lnlbtnClose.Click
-        LoadMoko()
+    Private Sub lnkbtnClose_Click(sender As Object, e As EventArgs) Handles lnkbtnClose.Click
+        LoadInvite()
     End Sub
 End Class

@@ -337,7 +337,7 @@ Public Class InviteFriend
         End If
     End Sub
 
-    Private Sub dgMembers_AddCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgDup.UpdateCommand
+    Private Sub dgDup_UpdateCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgDup.UpdateCommand
         SaveDataDup(NZInt(e.Item.Cells(1).Text, 0), Group, NZStr(e.Item.Cells(0).Text, ""), lblErrorMsg.Text)
     End Sub
 

@@ -284,13 +284,13 @@ Partial Public Class PledgeEntry
     Protected WithEvents invite As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
-    '''lnlbtnClose control.
+    '''lnkbtnClose control.
     '''</summary>
     '''<remarks>
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents lnlbtnClose As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkbtnClose As Global.System.Web.UI.WebControls.LinkButton
 
     '''<summary>
     '''Inviteframe control.

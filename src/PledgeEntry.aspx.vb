@@ -45,7 +45,7 @@ Public Class PledgeEntry
                 If NZInt(actbpPledgerName.RoleID, 0) > 0 Then
                     LoadData(actbpPledgerName.RoleID)
                     ' Hides the referral panel again after the donor changes.
-                    LoadMoko()
+                    LoadInvite()
                 End If
 
             End If
@@ -74,7 +74,7 @@ Public Class PledgeEntry
                 ddlFund.DataBind()
             End If
 
-            LoadMoko()
+            LoadInvite()
         End If
     End Sub
 
@@ -228,7 +228,7 @@ Public Class PledgeEntry
     ''' False hides the referral panel. True shows it and points the frame at the invite page for
     ''' the picked donor.
     ''' </summary>
-    Friend Sub LoadMoko(Optional con As Boolean = False)
+    Friend Sub LoadInvite(Optional con As Boolean = False)
         If con = False Then
             invite.Attributes("style") = "DISPLAY: none; MARGIN: 0px auto; POSITION: absolute; TOP: 130px; BACKGROUND-COLOR: #ffffff;"
         Else
@@ -238,10 +238,10 @@ Public Class PledgeEntry
     End Sub
 
     Private Sub lnkbtnRP_Click(sender As Object, e As EventArgs) Handles lnkbtnRP.Click
-        LoadMoko(True)
+        LoadInvite(True)
     End Sub
 
-    Private Sub lnlbtnClose_Click(sender As Object, e As EventArgs) Handles lnlbtnClose.Click
-        LoadMoko(False)
+    Private Sub lnkbtnClose_Click(sender As Object, e As EventArgs) Handles lnkbtnClose.Click
+        LoadInvite(False)
     End Sub
 End Class

@@ -94,7 +94,7 @@ Public Class CollectionEntryTests
         P.PostBack("lnkbtnRP", "", "actbpName", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: block", P.Html)
         Assert.Contains("src=""InviteFriend.aspx?Name=&amp;Type=gpc""", P.Html)
-        P.PostBack("lnlbtnClose", "")
+        P.PostBack("lnkbtnClose", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: none", P.Html)
         Dim PersonID As Integer, RoleID = NewDonor(UniqueName("Invited"), PersonID, "G2222222K")
         P.PostBack("actbpName", "RoleIDCustomArgument", "txtRoleID", CStr(RoleID))

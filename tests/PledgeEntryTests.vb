@@ -73,7 +73,7 @@ Public Class PledgeEntryTests
         P.PostBack("lnkbtnRP", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: block", P.Html)
         Assert.Contains("InviteFriend.aspx?Name=" & Replace(Name, " ", "+") & "&amp;Type=gpc", P.Html)
-        P.PostBack("lnlbtnClose", "")
+        P.PostBack("lnkbtnClose", "")
         Assert.Matches("id=""invite""[^>]*DISPLAY: none", P.Html)
         P.Click("btnClear")
         Assert.Equal("", P.Fields("actbpPledgerName"))
