@@ -87,8 +87,8 @@ Public Class CollectionEntry
                     ' When the pledge's fund is not in the list, FindByValue gives Nothing,
                     ' IndexOf gives -1, and the selection is cleared.
                     ddlFund.SelectedIndex = ddlFund.Items.IndexOf(ddlFund.Items.FindByValue(Trim(Fund)))
-                    txtHeadCount.Text = NZStr(NZStr(.Item("HeadCount"), ""), "")
-                    strHeadcount = NZStr(NZStr(.Item("HeadCount"), ""), "")
+                    txtHeadCount.Text = NZStr(.Item("HeadCount"), "")
+                    strHeadcount = NZStr(.Item("HeadCount"), "")
                     lblDetails.Text &= (IIf(Len(NZStr(.Item("Category"), "")) > 0, "<span class='ViewerText SubSubTitle' >Interval:&nbsp;</span>" & Server.HtmlEncode(NZStr(.Item("Category"), "")) & "<BR>", ""))
                     lblDetails.Text &= (IIf(NZInt(.Item("HeadCount"), 0) > 0, "<span class='ViewerText SubSubTitle' >Head Count:&nbsp;</span>" & Server.HtmlEncode(NZStr(.Item("HeadCount"), "")) & "<BR>", ""))
                     lblDetails.Text &= (IIf(NZInt(.Item("Amount"), 0) > 0, "<span class='ViewerText SubSubTitle' >Amount:&nbsp;</span>" & Server.HtmlEncode(NZStr(.Item("Amount"), "")) & "<BR>", ""))
@@ -141,8 +141,8 @@ Public Class CollectionEntry
                 ' Index 1 must stay the "Cheque" item to agree with
                 ' ddlPaymentMode_SelectedIndexChanged. A stored cheque number selects it and
                 ' enables the box.
-                ddlPaymentMode.SelectedIndex = NZStr(IIf(Len(txtChequeNo.Text) > 0, 1, 0), "")
-                txtChequeNo.Enabled = NZStr(IIf(Len(txtChequeNo.Text) > 0, True, False), "")
+                ddlPaymentMode.SelectedIndex = IIf(Len(txtChequeNo.Text) > 0, 1, 0)
+                txtChequeNo.Enabled = Len(txtChequeNo.Text) > 0
             End With
         Else
             txtHeadCount.Text = strHeadcount

@@ -92,7 +92,7 @@ Public Class CollectionPersonal
         Dim ddlF As DropDownList = CType(e.Item.FindControl("ddlFund"), DropDownList)
         Dim txtFromDate As PeterBlum.PetersDatePackage.DateTextBox = CType(e.Item.FindControl("txtFromDate"), PeterBlum.PetersDatePackage.DateTextBox)
         Dim txtH As TextBox = e.Item.FindControl("txtHeadCount")
-        Dim txtHeadCount As String = NZInt(txtH.Text, 0)
+        Dim txtHeadCount As Integer = NZInt(txtH.Text, 0)
         Dim txtA As TextBox = e.Item.FindControl("txtAmount")
         Dim txtAmount As Double = Math.Abs(NZDbl(txtA.Text, 0))
         Dim txtR As TextBox = e.Item.FindControl("txtRemarks")
@@ -134,7 +134,6 @@ Public Class CollectionPersonal
                     Dim lblAnnualStatement As Label = .FindControl("lblAnnualStatement")
                     lblAnnualStatement.Text = IIf(NZBool(.DataItem("anStatement"), False), "Yes", "No")
                     Dim lblCollectionID As Label = .FindControl("lblCollectionID")
-                    Dim Edit As Button = .FindControl("Edit")
                     If modData.NZStr(.DataItem("CollectionID"), "") = "" Then
                         lblCollectionID.Text = "New Collection"
                     End If

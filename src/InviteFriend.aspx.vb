@@ -289,7 +289,7 @@ Public Class InviteFriend
         strSQL = "SELECT count(*) FROM vwCtcPRoles" & Where
         Dim cou As Integer = NZInt(ExecSQLScalar(strSQL), 0)
         If cou > 0 Then
-            Return IIf(Me.inviteType = "gpc", False, True)
+            Return Me.inviteType <> "gpc"
         End If
         Return False
     End Function

@@ -52,7 +52,7 @@ Public Module modLogging
         End Select
 
         ' ForceDoNotLogToDB wins here, even for error levels.
-        If NotifySeverityLevel <= 100 AndAlso Not ForceDoNotLogToDB Then
+        If NotifySeverityLevel <= SeverityLvl.ErrorLogOnly AndAlso Not ForceDoNotLogToDB Then
 
             ExecSQLNonQuery("INSERT INTO tblMainLogs (LogBy,LogModuleCategory,Details,NotifySeverityLvl) VALUES (" _
                              & IGWebAppSecure.Main.GetCurrentLoginID() & "," _

@@ -44,10 +44,9 @@ Partial Public Class WebForm1
         'Declaration and Instance Creation
         Dim dt As New DataTable
         Dim Rowcount As Integer
-        Dim strFrom As String = ""
 
         If ExecSQLDR(StrSQL1, dt, 240, False, "") > 0 Then
-            Rowcount = NZStr(dt.Rows.Count, "")
+            Rowcount = dt.Rows.Count
             dgPledges.DataSource = dt
             dgPledges.DataBind()
             lbtnSearchResult.Text = "Search Result: " & Rowcount & " Record(s) Found"
@@ -57,11 +56,10 @@ Partial Public Class WebForm1
             dgPledges.DataBind()
         End If
 
-        strFrom = " vwCtcPledges "
         'Create Instances of DG Paging
         DGP = New DGPaging2(dgPledges, pnlPaging, lblNoRecords)
         DGP.strFields = "*"
-        DGP.strFrom = strFrom
+        DGP.strFrom = " vwCtcPledges "
         DGP.strWhere = strFilter
         ViewState("Where") = strFilter
         DGP.strKeyField = " PHID"
@@ -69,7 +67,7 @@ Partial Public Class WebForm1
         DGP.GenGrid(PagingOpt, False, -1)
 
         'Enable or disable paging panel based on number of pages
-        pnlPaging.Visible = IIf(cmbPage.Items.Count > 1, True, False)
+        pnlPaging.Visible = cmbPage.Items.Count > 1
 
         lblError.Text = ""
         lblError.Text = lbtnSearchResult.Text
@@ -132,7 +130,6 @@ Partial Public Class WebForm1
 
         If chkRelatives.Checked = True Then
             dgPledges.Columns(4).Visible = True
-            Dim strFields As String = "SELECT "
             strSrch = strSrch & IIf(NZInt(actbpPledgerName.RoleID, 0) > 0, " AND RoleID IN (SELECT RoleID_A FROM tblCtcRelationships WHERE RoleID_B = " & NZInt(actbpPledgerName.RoleID, 0) & ") ", "")
         Else
             strSrch = strSrch & IIf(NZInt(actbpPledgerName.RoleID, 0) > 0, " AND RoleID=" & NZInt(actbpPledgerName.RoleID, 0), "")
