@@ -23,7 +23,6 @@ Partial Public Class CollectionBatchInput
     Private Sub LoadData(Optional Refresh As Boolean = False)
         Dim tblData As New Data.DataTable
         Dim tblColMap As New Data.DataTable
-        Dim tblProperties As New Data.DataTable
         Dim ErrDetails As String = ""
 
         Dim ColList As String = ""
